@@ -81,7 +81,7 @@ Public Class BExSAPConnection
     ''' <summary>
     ''' Every constructor sets LockObject to the instance itself.
     ''' </summary>
-    Friend Sub New(ByVal iDest As SAP.Connector.Destination)
+    Friend Sub New(ByVal iDest As Global.SAP.Connector.Destination)
         mConnection = New SAPConnection(iDest)
         LockObject = Me
     End Sub
@@ -93,7 +93,7 @@ Public Class BExSAPConnection
     ''' Supplies system information without a backend read; a later GetSystemInformation replaces
     ''' it.
     ''' </summary>
-    Friend Sub New(ByVal iDest As SAP.Connector.Destination, ByVal iSystemInfoSimulated As MEMBERS)
+    Friend Sub New(ByVal iDest As Global.SAP.Connector.Destination, ByVal iSystemInfoSimulated As MEMBERS)
         mConnection = New SAPConnection(iDest)
         mSystemInfo = iSystemInfoSimulated
         LockObject = Me

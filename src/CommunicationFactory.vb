@@ -1307,10 +1307,10 @@ Public Class CommunicationFactory
     ''' Friend helpers that let proxies in this assembly raise the shared RFC events, which can
     ''' only be raised from inside this class.
     ''' </summary>
-    Friend Overloads Shared Sub RaiseRFCStarted(ByVal iName As String, ByVal iTag As Object)
+    Friend Overloads Shared Sub RaiseRFCStarted(ByVal iName As String, Optional ByVal iTag As Object = Nothing)
         RaiseEvent RFCStarted(iName, iTag)
     End Sub
-    Friend Overloads Shared Sub RaiseRFCEnded(ByVal iName As String, ByVal iTag As Object)
+    Friend Overloads Shared Sub RaiseRFCEnded(ByVal iName As String, Optional ByVal iTag As Object = Nothing)
         RaiseEvent RFCEnded(iName, iTag)
     End Sub
 

@@ -94,7 +94,7 @@ Friend Class RSR_XLS_RFCrfc
         Trace.WriteLine("RSR_XLS_RFCtrc: " & ((Date.Now.Ticks - TrcStartTime) / 1000000).ToString)
 
         ' This throws only after the end event, so every started event gets its ended event.
-        If (ReturnCode <> 0) Then Throw New SAP.Connector.RfcAbapException("X_MESSAGE")
+        If (ReturnCode <> 0) Then Throw New Global.SAP.Connector.RfcAbapException("X_MESSAGE")
 
         For Each s As RSR_XLS_RFC.RSRWBSTORE In eRawtable
             lRaw.AddRange(s.Clustd)
@@ -121,9 +121,9 @@ Friend Class RSR_XLS_RFCrfc
         SyncLock CommunicationFactory.SAPConnection.LockObject
             psFUGR.Rsr_Net_Resultset_Get(iApplicationName, iDataProviderName, eEditable, eMaxX, eMaxY, i, etGrid, etMessage, etRanges, etSymbols, etText, etTextSymbols, Nothing)
         End SyncLock
-        CommunicationFactory.RaiseRFCEnded("Rsr_Net_Interface")
+        CommunicationFactory.RaiseRFCEnded("Rsr_Net_Resultset_Get")
 
-        If (i <> 0) Then Throw New SAP.Connector.RfcAbapException("X_MESSAGE")
+        If (i <> 0) Then Throw New Global.SAP.Connector.RfcAbapException("X_MESSAGE")
     End Sub
 
     'added 2.7 Statistics
@@ -147,7 +147,7 @@ Friend Class RSR_XLS_RFCrfc
 
             CommunicationFactory.RaiseRFCEnded("Rsr_Net_Interface")
 
-            If (ReturnCode <> 0) Then Throw New SAP.Connector.RfcAbapException("X_MESSAGE")
+            If (ReturnCode <> 0) Then Throw New Global.SAP.Connector.RfcAbapException("X_MESSAGE")
         End If
 
     End Sub

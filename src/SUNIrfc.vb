@@ -27,7 +27,7 @@ Public Class SUNIrfc
     Private Shared psFUGR As BExGeneratedSUNI
 
     Private pConnection As BExSAPConnection
-    Public Property SAPConnection() As BExSAPConnection
+    Public Property SAPConnection() As BExSAPConnection Implements IRFC.SAPConnection
         Get
             Return pConnection
         End Get
@@ -36,7 +36,7 @@ Public Class SUNIrfc
             If Value Is Nothing Then
                 psFUGR.Connection = Nothing
             Else
-                psFUGR.Connection = DirectCast(pConnection.Connection, SAP.Connector.Connection)
+                psFUGR.Connection = DirectCast(pConnection.Connection, Global.SAP.Connector.Connection)
             End If
         End Set
     End Property
@@ -53,7 +53,7 @@ Public Class SUNIrfc
             ' used.
             Return True
 
-        Catch ra As SAP.Connector.RfcAbapException
+        Catch ra As Global.SAP.Connector.RfcAbapException
             ' Only this code means the function is missing; other server errors are traced and
             ' also give False.
             If ra.ErrorCode = "FUNCTION_NOT_EXIST" Then

@@ -1,0 +1,3 @@
+Public Interface IRRXWS
+    Inherits IRFC
+End Interface

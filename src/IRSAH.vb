@@ -1,0 +1,3 @@
+Public Interface IRSAH
+    Inherits IRFC
+End Interface

@@ -1,0 +1,3 @@
+Public Interface IRSBOLAP_BICS
+    Inherits IRFC
+End Interface

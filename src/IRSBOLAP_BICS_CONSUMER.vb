@@ -1,0 +1,3 @@
+Public Interface IRSBOLAP_BICS_CONSUMER
+    Inherits IRFC
+End Interface

@@ -1,0 +1,3 @@
+Public Interface IRSOBJS_RFC_INTERFACE
+    Inherits IRFC
+End Interface

@@ -1,0 +1,3 @@
+Public Interface IRSWAD
+    Inherits IRFC
+End Interface

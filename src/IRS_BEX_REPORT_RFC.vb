@@ -1,0 +1,3 @@
+Public Interface IRS_BEX_REPORT_RFC
+    Inherits IRFC
+End Interface

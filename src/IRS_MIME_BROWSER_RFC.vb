@@ -1,0 +1,3 @@
+Public Interface IRS_MIME_BROWSER_RFC
+    Inherits IRFC
+End Interface

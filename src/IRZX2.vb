@@ -1,0 +1,3 @@
+Public Interface IRZX2
+    Inherits IRFC
+End Interface

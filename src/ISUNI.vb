@@ -1,0 +1,4 @@
+Public Interface ISUNI
+    Inherits IRFC
+    Function FUNCTION_EXISTS(ByVal iFuncName As String) As Boolean
+End Interface

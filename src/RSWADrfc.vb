@@ -1,0 +1,10 @@
+Friend Class RSWADrfc
+    Inherits BExRFCProxy
+    Implements IRSWAD
+
+    Friend Sub New()
+    End Sub
+
+    Public Sub InitPrepare()
+    End Sub
+End Class

@@ -1,0 +1,3 @@
+Friend Class RZX0file
+    Inherits RZX0standalone
+End Class

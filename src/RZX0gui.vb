@@ -1,0 +1,3 @@
+Friend Class RZX0gui
+    Inherits RZX0standalone
+End Class
