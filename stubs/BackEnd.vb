@@ -14,7 +14,7 @@ Public Class BackEnd
     Private Shared psLastHandle As Integer
 
     Shared Sub New()
-        psSettings.Load(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(BackEnd).Assembly.Location), "systems.xml"))
+        psSettings.Load(IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(BackEnd).Assembly.CodeBase).LocalPath), "systems.xml"))
     End Sub
 
     ''' <summary>What a user types into the logon dialog.</summary>
