@@ -150,16 +150,18 @@ Public Class LogonTests
     End Sub
 
     <Fact>
-    Public Sub TextPoolIsRenewedForAnotherLanguage()
+    Public Sub TextPoolIsRenewedForAnotherVersionOrLanguage()
         IsolatedFile("BExTextPool.xml", True)
         Assert.False(BExTextPool.IsCacheFileAvailable)
         CommunicationFactory.LogOn(Dest(1))
         Assert.True(BExTextPool.IsCacheFileAvailable)
         Assert.Contains("<TARGETID>SYSAPRL</TARGETID>", IsolatedFile("BExTextPool.xml"))
 
+        ' Another server version, then only another language: each renews the file.
+        CommunicationFactory.LogOn(Dest(0))
+        Assert.DoesNotContain("SYSAPRL", IsolatedFile("BExTextPool.xml"))
         CommunicationFactory.LogOn(Dest(0, "BEN", "Maple-3"))
         Assert.Contains("<Language>DE</Language>", IsolatedFile("BExTextPool.xml"))
-        Assert.DoesNotContain("SYSAPRL", IsolatedFile("BExTextPool.xml"))
     End Sub
 
     <Fact>
