@@ -99,13 +99,17 @@ Public Class BackEnd
             Return lNode.InnerText
         End Function
 
+        Private Function HasFunction(ByVal iFunction As String) As Boolean
+            Return Array.IndexOf(Split(SystemEntry.GetAttribute("functions")), iFunction) >= 0
+        End Function
+
         Public Sub CallFunction(ByVal iFunction As String, ByVal p As Dictionary(Of String, Object))
-            If Array.IndexOf(Split(SystemEntry.GetAttribute("functions")), iFunction) < 0 Then
+            If Not HasFunction(iFunction) Then
                 Throw New SAP.Connector.RfcException("Function module " & iFunction & " not found")
             End If
             Select Case iFunction
                 Case "FUNCTION_EXISTS"
-                    If Array.IndexOf(Split(SystemEntry.GetAttribute("functions")), p("FUNCNAME")) < 0 Then
+                    If Not HasFunction(p("FUNCNAME")) Then
                         Throw New SAP.Connector.RfcAbapException("FUNCTION_NOT_EXIST")
                     End If
                 Case "RSR_NET_INTERFACE"
