@@ -467,7 +467,7 @@ Public Class CommunicationFactory
 
         ' A Nothing argument while no main connection exists also matches here and runs the
         ' full LogOff.
-        If iSAPConnection Is psConnection Then
+        If iSAPConnection Is psConnection?.Connection Then
             LogOff()
         Else
             ' A connection other than the main one is closed and disposed without raising

@@ -33,7 +33,7 @@ Public Class BackEnd
 
     ''' <summary>
     ''' Opens a session: the system by host and system number, or by its ID where no host is given;
-    ''' an empty client or language takes the system's client or the user's language.
+    ''' the client is compared as a number; an empty client or language takes the system's client or the user's language.
     ''' </summary>
     Public Shared Function Logon(ByVal iHost As String, ByVal iSysNr As String, ByVal iSysId As String, ByVal iClient As String, ByVal iUser As String, _
                                  ByVal iPassword As String, ByVal iTicket As String, ByVal iLanguage As String, ByVal iGui As Boolean) As Session
@@ -43,8 +43,8 @@ Public Class BackEnd
                iHost <> "" AndAlso LCase(iHost) = lCandidate.GetAttribute("host") AndAlso Val(iSysNr) = Val(lCandidate.GetAttribute("sysnr")) Then lSystem = lCandidate
         Next
         If lSystem Is Nothing Then Throw New SAP.Connector.RfcException("Partner '" & iHost & "' " & iSysNr & " " & iSysId & " not reached")
-        If Val(iClient) = 0 Then iClient = lSystem.GetAttribute("client")
-        If iClient <> lSystem.GetAttribute("client") Then Throw New SAP.Connector.RfcException("Client " & iClient & " is not available in this system")
+        If Val(iClient) <> 0 AndAlso Val(iClient) <> Val(lSystem.GetAttribute("client")) Then Throw New SAP.Connector.RfcException("Client " & iClient & " is not available in this system")
+        iClient = lSystem.GetAttribute("client")
         SyncLock psSessions
             If iTicket <> "" Then
                 If Not psTickets.ContainsKey(iTicket) OrElse psTickets(iTicket).SystemEntry IsNot lSystem Then Throw New SAP.Connector.RfcException("Logon ticket refused")

@@ -188,6 +188,15 @@ Public Class LogonTests
         Assert.Equal("", lOther.ApplicationServer)
         Assert.Equal("localhost", lCon.Connection.ApplicationServer)
         Assert.Same(lCon, CommunicationFactory.SAPConnection)
+
+        Dim lChanged As BExCommunicationEventArgs = Nothing
+        Dim lHandler As CommunicationFactory.MainConnectionChangedEventHandler = Sub(e) lChanged = e
+        AddHandler CommunicationFactory.MainConnectionChanged, lHandler
+        CommunicationFactory.LogOff(lCon.Connection)
+        RemoveHandler CommunicationFactory.MainConnectionChanged, lHandler
+        Assert.False(CommunicationFactory.Connected)
+        Assert.Null(CommunicationFactory.SAPConnection)
+        Assert.Null(lChanged.SAPConnection)
     End Sub
 
     <Fact>
