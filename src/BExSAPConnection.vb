@@ -728,9 +728,10 @@ Public Class BExSAPConnection
             mSystemInfo = CType(xmlserializer.Deserialize(xmlreader), MEMBERS)
             Trace.WriteLine("CommunicationFactory.GetSystemInformation (XML Stuff)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
             ' StringDictionary compares keys case-insensitively, and Add throws ArgumentException
-            ' on a key already present. So a repeated ID stops here, and so does a second call on
-            ' an instance whose mProperties is already filled. A response without PROPERTY_BAG
-            ' leaves the array Nothing, and the loop throws.
+            ' on a key already present, so a repeated ID stops here. The properties of an earlier
+            ' call are cleared first. A response without PROPERTY_BAG leaves the array Nothing,
+            ' and the loop throws.
+            mProperties.Clear()
             For Each Entry In mSystemInfo.PROPERTY_BAG
                 mProperties.Add(Entry.ID, Entry.DATA)
             Next Entry

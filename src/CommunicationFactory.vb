@@ -206,7 +206,7 @@ Public Class CommunicationFactory
     ''' <param name="iKeepStatInfo">true: Kein Clear des Statistikbuffers nach dem Logon</param>
     ''' <returns></returns>
     Public Overloads Shared Function LogOn(ByVal iWithGUI As Boolean, Optional ByVal iWHND As Integer = 1, Optional ByVal iKeepStatInfo As Boolean = False, Optional ByRef eBackEndError As Boolean = False) As BExSAPConnection
-        Return LogOn(New IntPtr(1), iWithGUI, iKeepStatInfo, eBackEndError)
+        Return LogOn(New IntPtr(iWHND), iWithGUI, iKeepStatInfo, eBackEndError)
 
     End Function
 
@@ -268,14 +268,17 @@ Public Class CommunicationFactory
         If IntPtr.Size = 4 Then
             BExTrace.WriteLine(System.Diagnostics.TraceLevel.Verbose, "$ Logon with 4-Byte Handle")
             CurControl.Logon(iWHND.ToInt32(), True)
-            ' If the first logon (second argument True) does not connect, SNC is switched off
-            ' and the logon is repeated with False. This second attempt exists only on the
-            ' 4-byte branch; the 8-byte branch makes a single attempt.
+            ' If the first logon (second argument True) does not connect, the logon is repeated
+            ' with False. SNC is switched off for it only when no SNC name was given, so a logon
+            ' asked for with SNC is never repeated unprotected. This second attempt exists only
+            ' on the 4-byte branch; the 8-byte branch makes a single attempt.
             If CurControl.isconnected <> "1" Then
-                CurControl.SNC = False
-                CurControl.SNCName = ""
-                CurControl.sncquality = ""
-                CurControl.Logon(iWHND.ToInt32, False) 'Zur Sicherheit ohne SNC nochmal versuchen
+                If iSNCName = "" Then
+                    CurControl.SNC = False
+                    CurControl.SNCName = ""
+                    CurControl.sncquality = ""
+                End If
+                CurControl.Logon(iWHND.ToInt32, False)
             End If
         Else
             BExTrace.WriteLine(System.Diagnostics.TraceLevel.Verbose, "$ Logon with 8-Byte Handle")
@@ -545,6 +548,7 @@ Public Class CommunicationFactory
     ''' <returns></returns>
     Private Overloads Shared Function LogOnOpenUsingCOMConnection(ByVal iConnection As BExSAPConnection, ByVal iComConnection As SAPLogonCtrl._CSAPLogonConnection, Optional ByVal iKeepStatisticInfo As Boolean = False) As BExSAPConnection
         Dim lTicks As Long
+        Dim psOldConnection As BExSAPConnection = psConnection
         Try
             BExTrace.WriteLine(TraceLevel.Info, "$ Logon using iConnection " & iConnection.Connection.ConnectionString)
             iConnection.SetCOMConnection(iComConnection)
@@ -569,6 +573,8 @@ Public Class CommunicationFactory
             System.Diagnostics.Trace.WriteLine("CommunicationFactory.LogOnUsingComConnection-01: " & lEx.Message & vbCr & lEx.StackTrace)
             BExTrace.WriteException("$Logon", lEx)
             iConnection = Nothing
+            ' As in LogOnOpen, the previous main connection becomes current again.
+            psConnection = psOldConnection
             msConnected = False
             Return Nothing
         End Try
@@ -672,10 +678,8 @@ Public Class CommunicationFactory
     ''' </summary>
     Public Shared ReadOnly Property RSR_XLS_RFC() As IRSR_XLS_RFC
         Get
-            ' The connection is bound only when the proxy is first created. A later logon that
-            ' replaces psConnection does not reach this proxy unless SetCommunicationMethod
-            ' has cleared it first.
-            If psRSR_XLS_RFC Is Nothing Then
+            ' As in RZX0, the cached proxy is rebound whenever psConnection has been replaced.
+            If psRSR_XLS_RFC Is Nothing OrElse psRSR_XLS_RFC.SAPConnection IsNot psConnection Then
                 Select Case psCommunicationMethod
                     Case BExCommunicationMethod.File
                         Throw New ExceptionMethodNotSupported("File", "RRY1")
@@ -703,7 +707,7 @@ Public Class CommunicationFactory
     Private Shared psRSBOLAP_BICS_CONSUMER As IRSBOLAP_BICS_CONSUMER
     Public Shared ReadOnly Property RSBOLAP_BICS_CONSUMER() As IRSBOLAP_BICS_CONSUMER
         Get
-            If psRSBOLAP_BICS_CONSUMER Is Nothing Then
+            If psRSBOLAP_BICS_CONSUMER Is Nothing OrElse psRSBOLAP_BICS_CONSUMER.SAPConnection IsNot psConnection Then
                 Select Case psCommunicationMethod
                     Case BExCommunicationMethod.File
                         Throw New ExceptionMethodNotSupported("File", "RSBOLAP_BICS_CONSUMER")
@@ -731,7 +735,7 @@ Public Class CommunicationFactory
     Private Shared psRSBOLAP_BICS As IRSBOLAP_BICS
     Public Shared ReadOnly Property RSBOLAP_BICS() As IRSBOLAP_BICS
         Get
-            If psRSBOLAP_BICS Is Nothing Then
+            If psRSBOLAP_BICS Is Nothing OrElse psRSBOLAP_BICS.SAPConnection IsNot psConnection Then
                 Select Case psCommunicationMethod
                     Case BExCommunicationMethod.File
                         Throw New ExceptionMethodNotSupported("File", "RSBOLAP_BICS_CONSUMER")
@@ -759,7 +763,7 @@ Public Class CommunicationFactory
     Private Shared psRS_BEX_REPORT_RFC As IRS_BEX_REPORT_RFC
     Public Shared ReadOnly Property RS_BEX_REPORT_RFC() As IRS_BEX_REPORT_RFC
         Get
-            If psRS_BEX_REPORT_RFC Is Nothing Then
+            If psRS_BEX_REPORT_RFC Is Nothing OrElse psRS_BEX_REPORT_RFC.SAPConnection IsNot psConnection Then
                 Select Case psCommunicationMethod
                     Case BExCommunicationMethod.File
                         Throw New ExceptionMethodNotSupported("File", "RS_BEX_REPORT")
@@ -787,7 +791,7 @@ Public Class CommunicationFactory
     Private Shared psRS_MIME_BROWSER_RFC As IRS_MIME_BROWSER_RFC
     Public Shared ReadOnly Property RS_MIME_BROWSER() As IRS_MIME_BROWSER_RFC
         Get
-            If psRS_MIME_BROWSER_RFC Is Nothing Then
+            If psRS_MIME_BROWSER_RFC Is Nothing OrElse psRS_MIME_BROWSER_RFC.SAPConnection IsNot psConnection Then
                 Select Case psCommunicationMethod
                     Case BExCommunicationMethod.File
                         Throw New ExceptionMethodNotSupported("File", "RS_MIME_BROWSER")
@@ -813,10 +817,9 @@ Public Class CommunicationFactory
     Private Shared psRZX0 As IRZX0
     Public Shared ReadOnly Property RZX0() As IRZX0
         Get
-            ' Unlike RSR_XLS_RFC, RS_BEX_REPORT_RFC, RS_MIME_BROWSER, RSBOLAP_BICS,
-            ' RSBOLAP_BICS_CONSUMER and SUNI, this getter also rebinds the cached proxy
-            ' whenever psConnection has been replaced since the last access. The cached
-            ' instance is reused and only its SAPConnection changes.
+            ' Like the other getters, this one also rebinds the cached proxy whenever
+            ' psConnection has been replaced since the last access. The cached instance is
+            ' reused and only its SAPConnection changes.
             If psRZX0 Is Nothing OrElse psRZX0.SAPConnection IsNot psConnection Then
                 Select Case psCommunicationMethod
                     Case BExCommunicationMethod.File
@@ -982,7 +985,7 @@ Public Class CommunicationFactory
     Private Shared psSUNI As ISUNI
     Friend Shared ReadOnly Property SUNI() As ISUNI
         Get
-            If psSUNI Is Nothing Then
+            If psSUNI Is Nothing OrElse psSUNI.SAPConnection IsNot psConnection Then
                 Select Case psCommunicationMethod
                     Case BExCommunicationMethod.File
                         Throw New ExceptionMethodNotSupported("File", "SUNI")
@@ -990,7 +993,9 @@ Public Class CommunicationFactory
                         Throw New ExceptionMethodNotSupported("GUI", "SUNI")
                     Case BExCommunicationMethod.RFC
                         Dim lTicks As Long = Date.Now.Ticks
-                        psSUNI = New SUNIrfc
+                        If psSUNI Is Nothing Then
+                            psSUNI = New SUNIrfc
+                        End If
                         System.Diagnostics.Trace.WriteLine("SUNI Const: " & (Date.Now.Ticks - lTicks) / 10 ^ 6)
                         psSUNI.SAPConnection = psConnection
                     Case BExCommunicationMethod.SOAP
@@ -1048,6 +1053,7 @@ Public Class CommunicationFactory
         ' 0, fetches and shows the latest backend message through RZX0.
         Select Case iSubrc
             Case CRfcError.RfcErrorCall
+                lMessage = "Operation failed! No detailed error information from backend available"
                 MsgBox(lMessage, MsgBoxStyle.Critical, iMsgTitle)
                 eIsError = True
             Case Else
@@ -1331,12 +1337,12 @@ Public Class CommunicationFactory
     Private Shared Sub DoInitThreaded()
         Try
             Dim lLIB As Boolean = BExTextPool.IsCacheFileAvailable
-            ' Logs the failure and then rethrows it on this worker thread.
+            ' Logs the failure; nothing on this worker thread would catch a rethrow, and the
+            ' proxies' constructors call Init again when they are first used.
             SUNIrfc.Init()
             RSR_XLS_RFCrfc.Init()
         Catch lEx As Exception
             Trace.WriteLine("CommunicationFactory.DoInitThreaded: " & lEx.Message)
-            Throw lEx
         End Try
 
     End Sub

@@ -27,9 +27,14 @@ Public Class FunctionGroupTests
         Assert.NotNull(CommunicationFactory.RSBOLAP_BICS)
         Assert.NotNull(CommunicationFactory.RSBOLAP_BICS_CONSUMER)
 
-        ' SetConnection rebinds a proxy that keeps its connection across a change of the current one.
+        ' After a log off and a new logon, the cached proxies are bound to the new connection.
+        CommunicationFactory.LogOff()
+        lCon = CommunicationFactory.LogOn(Dest(1))
+        Assert.Same(lCon, CommunicationFactory.RSBOLAP_BICS.SAPConnection)
+        Assert.Same(lCon, CommunicationFactory.RSBOLAP_BICS_CONSUMER.SAPConnection)
+        Assert.Same(lCon, CommunicationFactory.RS_BEX_REPORT_RFC.SAPConnection)
+
         Dim lSimulated As BExSAPConnection = CommunicationFactory.SimulateSystem(Dest(0), Nothing)
-        Assert.Same(lCon, CommunicationFactory.RSR_XLS_RFC.SAPConnection)
         Call New CommunicationFactory().SetConnection(New CommunicationFactory.EnumFuncGroup() {CommunicationFactory.EnumFuncGroup.RSR_XLS_RFC})
         Assert.Same(lSimulated, CommunicationFactory.RSR_XLS_RFC.SAPConnection)
     End Sub
