@@ -390,10 +390,10 @@ Public Class CommunicationFactory
         CurControl = curObj.NewConnection
 
         If IntPtr.Size = 4 Then
-            CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).Logon(iWHND.ToInt32, False)
+            CurControl.Logon(iWHND.ToInt32, False)
         Else
             BExTrace.WriteLine("64 Byte System, beware")
-            CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).Logon(iWHND, False)
+            CurControl.Logon(iWHND, False)
         End If
 
         If iWithGUI Then
@@ -402,24 +402,22 @@ Public Class CommunicationFactory
         ' The new Destination takes only the application server, system number and credentials
         ' from the control. Client, Language, System and MessageServer from iDest are passed
         ' to the control only.
-        lDest.AppServerHost = CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).ApplicationServer
-        lDest.SystemNumber = CShort(CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).SystemNumber)
-        If CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).Ticket = "" Then
-            lDest.Username = CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).User
-            lDest.Password = PasswordDecode(CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).Password)
+        lDest.AppServerHost = CurControl.ApplicationServer
+        lDest.SystemNumber = CShort(CurControl.SystemNumber)
+        If CurControl.Ticket = "" Then
+            lDest.Username = CurControl.User
+            lDest.Password = PasswordDecode(CurControl.Password)
             lRez = LogOnOpen(New BExSAPConnection(lDest))
         Else
-            Dim lSSO2Ticket As String
-            lSSO2Ticket = CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).Ticket
-            lDest.MySAP_SSO2 = lSSO2Ticket
+            lDest.MySAP_SSO2 = CurControl.Ticket
             lRez = LogOnOpen(New BExSAPConnection(lDest))
             ' Connected reflects msConnected as set by the LogOnOpen call just made. So when
             ' the SSO2 ticket is rejected, the logon is retried with the ticket cleared and
             ' the user and password taken from the control.
             If Not Connected Then
                 lDest.MySAP_SSO2 = ""
-                lDest.Username = CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).User
-                lDest.Password = PasswordDecode(CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).Password)
+                lDest.Username = CurControl.User
+                lDest.Password = PasswordDecode(CurControl.Password)
                 lRez = LogOnOpen(New BExSAPConnection(lDest))
             End If
         End If
@@ -427,7 +425,7 @@ Public Class CommunicationFactory
         ' The control session is logged off only after the BExSAPConnection has been opened
         ' from the copied logon data. The returned connection does not depend on the control
         ' staying logged on.
-        CType(CurControl, SAPLogonCtrl._CSAPLogonConnection).Logoff()
+        CurControl.Logoff()
 
         Return lRez
     End Function
