@@ -233,7 +233,6 @@ Public Class CommunicationFactory
         BExUserSettings.KeepStatInfo = iKeepStatInfo
         BExUserSettings.Save()
 
-        lRez = New BExSAPConnection(CType(Nothing, String))
         BExTrace.WriteLine(System.Diagnostics.TraceLevel.Verbose, "$ Prior Creation of Logon Control")
 
         curObj = CreateObject("SAP.LogonControl.1")
@@ -311,7 +310,7 @@ Public Class CommunicationFactory
         BExUserSettings.KeepStatInfo = iKeepStatInfo
         BExUserSettings.Save()
 
-        Dim lRez As New BExSAPConnection(CType(Nothing, String))
+        Dim lRez As BExSAPConnection
         BExTrace.WriteLine(System.Diagnostics.TraceLevel.Verbose, "$ Prior Creation of Logon Control")
 
         curObj = CreateObject("SAP.LogonControl.1")
@@ -375,7 +374,7 @@ Public Class CommunicationFactory
         Dim CurControl As SAPLogonCtrl.Connection
         Dim lDest As New Destination
 
-        Dim lRez As New BExSAPConnection(CType(Nothing, String))
+        Dim lRez As BExSAPConnection
         'Default Parameters einsetzen
         Dim curObj As New SAPLogonCtrl.SAPLogonControlClass
         curObj.Language = iDest.Language
@@ -437,11 +436,7 @@ Public Class CommunicationFactory
     ''' <returns>BExSAPConnection enthält Verbindungsdaten nach Abschluss</returns>
     Public Overloads Shared Function LogOn(ByVal iDest As Destination) As BExSAPConnection
 
-        Dim lCon As BExSAPConnection
-
-        lCon = New BExSAPConnection(iDest)
-
-        Return LogOnOpen(lCon)
+        Return LogOnOpen(New BExSAPConnection(iDest))
 
     End Function
 
@@ -451,12 +446,8 @@ Public Class CommunicationFactory
     ''' <param name="iConnString">Connection-String</param>
     Public Overloads Shared Sub LogOn(ByVal iConnString As String)
 
-        Dim lCon As BExSAPConnection
-
-        lCon = New BExSAPConnection(iConnString)
-
         ' The result is discarded. Check Connected to see whether the logon succeeded.
-        LogOnOpen(lCon)
+        LogOnOpen(New BExSAPConnection(iConnString))
 
     End Sub
 
@@ -499,7 +490,7 @@ Public Class CommunicationFactory
     ''' <param name="iConnection">Connection, die als SAP-Connection geöffnet werden soll</param>
     ''' <returns>iConnection</returns>
     Private Overloads Shared Function LogOnOpen(ByVal iConnection As BExSAPConnection, Optional ByVal iKeepStatisticInfo As Boolean = False) As BExSAPConnection
-        Dim psOldConnection As BExSAPConnection
+        Dim lOldConnection As BExSAPConnection
 
         Try
             BExTrace.WriteLine(TraceLevel.Info, "$ Logon using iConnection " & iConnection.Connection.ConnectionString)
@@ -507,7 +498,7 @@ Public Class CommunicationFactory
             ' psConnection is switched before Open, so code running during Open and
             ' ObtainSystemInformationandCheckVersion already sees the new connection. The old
             ' one is kept so it can be restored if either step throws.
-            psOldConnection = psConnection
+            lOldConnection = psConnection
             psConnection = iConnection
             iConnection.Open()
             msConnected = True
@@ -526,7 +517,7 @@ Public Class CommunicationFactory
             iConnection = Nothing
             ' On failure the previous main connection becomes current again, but Connected
             ' stays False even if that connection was open.
-            psConnection = psOldConnection
+            psConnection = lOldConnection
             msConnected = False
 
             Return Nothing
@@ -546,7 +537,7 @@ Public Class CommunicationFactory
     ''' <returns></returns>
     Private Overloads Shared Function LogOnOpenUsingCOMConnection(ByVal iConnection As BExSAPConnection, ByVal iComConnection As SAPLogonCtrl._CSAPLogonConnection, Optional ByVal iKeepStatisticInfo As Boolean = False) As BExSAPConnection
         Dim lTicks As Long
-        Dim psOldConnection As BExSAPConnection = psConnection
+        Dim lOldConnection As BExSAPConnection = psConnection
         Try
             BExTrace.WriteLine(TraceLevel.Info, "$ Logon using iConnection " & iConnection.Connection.ConnectionString)
             iConnection.SetCOMConnection(iComConnection)
@@ -572,7 +563,7 @@ Public Class CommunicationFactory
             BExTrace.WriteException("$Logon", lEx)
             iConnection = Nothing
             ' As in LogOnOpen, the previous main connection becomes current again.
-            psConnection = psOldConnection
+            psConnection = lOldConnection
             msConnected = False
             Return Nothing
         End Try
@@ -1155,12 +1146,12 @@ Public Class CommunicationFactory
                         Dim lRSR_XLS_RFC As New RSR_XLS_RFCrfc()
                         lRSR_XLS_RFC.InitPrepare()
                     Case EnumFuncGroup.RS_BEX_REPORT_RFC
-                        Dim RS_BEX_REPORT_RFC As New RS_BEX_REPORT_RFCrfc
+                        Dim lRS_BEX_REPORT_RFC As New RS_BEX_REPORT_RFCrfc
                         ' These two groups are prepared through a shared method; the local
                         ' instance is only constructed.
                         RS_BEX_REPORT_RFCrfc.Prepare()
                     Case EnumFuncGroup.RS_MIME_BROWSER_RFC
-                        Dim RS_MIME_BROWSER_RFC As New RS_MIME_BROWSER_RFCrfc
+                        Dim lRS_MIME_BROWSER_RFC As New RS_MIME_BROWSER_RFCrfc
                         RS_MIME_BROWSER_RFCrfc.Prepare()
                 End Select
             Next
@@ -1334,7 +1325,7 @@ Public Class CommunicationFactory
     ''' </summary>
     Private Shared Sub DoInitThreaded()
         Try
-            Dim lLIB As Boolean = BExTextPool.IsCacheFileAvailable
+            Dim lIsCacheFileAvailable As Boolean = BExTextPool.IsCacheFileAvailable
             ' Logs the failure; nothing on this worker thread would catch a rethrow, and the
             ' proxies' constructors call Init again when they are first used.
             SUNIrfc.Init()
