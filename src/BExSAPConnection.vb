@@ -112,7 +112,7 @@ Public Class BExSAPConnection
     ' Purpose:      Open the Connection
     '*******************************************************************************
     Friend Sub Open()
-        Dim Success As Integer = mConnection.Open()
+        mConnection.Open()
         'Since we have temporarily connections w/ the same conn-handle, don't check for visual studio every time
         'we call this method
         'we shall revert to default and do the check just once, when setting the default stuff in BExCommunicationFactory
@@ -139,25 +139,25 @@ Public Class BExSAPConnection
     Public Sub ObtainSystemInformationandCheckVersion(Optional ByRef iToolVersionMapping As Hashtable = Nothing, Optional ByVal iKeepStatisticInfo As Boolean = False)
         ' System information must be read first, because the text pool check needs its version and
         ' language. A failure there is traced and rethrown, so the check is skipped.
-        Dim l As Long
+        Dim lTicks As Long
 
         Try
             ' Ticks are 100 ns units, so dividing by 1,000,000 logs tenths of a second. For
             ' example, 2,500,000 ticks (0.25 s) is written as 2.5.
-            l = DateTime.Now.Ticks
+            lTicks = DateTime.Now.Ticks
             GetSystemInformation(iToolVersionMapping, iKeepStatisticInfo)
-            Trace.WriteLine("CommunicationFactory.ObtainSystemInformationandCheckVersion (GetSysInfo)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+            Trace.WriteLine("CommunicationFactory.ObtainSystemInformationandCheckVersion (GetSysInfo)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
         Catch ex As Exception
-            com.sap.bi.et.common.BExTrace.WriteException("GetSystemInformation failed: ", ex)
+            BExTrace.WriteException("GetSystemInformation failed: ", ex)
             Trace.WriteLine("BExSAPConnection.ObtainSystemInformationandCheckVersion-01: " & ex.Message & Chr(13) & ex.StackTrace)
             Throw ex
         End Try
 
-        l = Date.Now.Ticks
+        lTicks = Date.Now.Ticks
         ' pControlTexts is filled only by the 3.x path; otherwise it keeps its earlier value,
         ' which is Nothing on a new instance.
         BExTextPool.CheckAfterLogin(ServerVersion, BWLanguage, pControlTexts)
-        Trace.WriteLine("CommunicationFactory.ObtainSystemInformationandCheckVersion (CheckAfterLogin)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+        Trace.WriteLine("CommunicationFactory.ObtainSystemInformationandCheckVersion (CheckAfterLogin)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
 
     End Sub
     '*******************************************************************************
@@ -295,7 +295,7 @@ Public Class BExSAPConnection
         Get
             ' Any non-empty value means True. Nothing compares equal to "", so an unset flag gives
             ' False; the same holds for the other flags tested with <> "".
-            ShowFolders = CBool(mSystemInfo.SHOW_FOLDERS <> "")
+            ShowFolders = mSystemInfo.SHOW_FOLDERS <> ""
         End Get
     End Property
 
@@ -304,7 +304,7 @@ Public Class BExSAPConnection
     '*******************************************************************************
     Public ReadOnly Property ShowHistory() As Boolean
         Get
-            ShowHistory = CBool(mSystemInfo.SHOW_HISTORY <> "")
+            ShowHistory = mSystemInfo.SHOW_HISTORY <> ""
         End Get
     End Property
     '*******************************************************************************
@@ -312,7 +312,7 @@ Public Class BExSAPConnection
     '*******************************************************************************
     Public ReadOnly Property CTODlgActive() As Boolean
         Get
-            CTODlgActive = CBool(mSystemInfo.CTO_DLG_ACTIVE <> "")
+            CTODlgActive = mSystemInfo.CTO_DLG_ACTIVE <> ""
         End Get
     End Property
     '*******************************************************************************
@@ -649,25 +649,25 @@ Public Class BExSAPConnection
         Dim xmlreader As System.Xml.XmlTextReader
         Dim xmlserializer As XmlSerializer
         Dim Entry As PropertyEntry
-        Dim l As Long
+        Dim lTicks As Long
 
-        l = DateTime.Now.Ticks
+        lTicks = DateTime.Now.Ticks
         Prm = New BExParameter
         Trace.WriteLine("GetSystemInformation")
         ' Both factory proxies must point at this connection before FUNCTION_EXISTS and the
         ' interface call below, since those calls go through them.
         CommunicationFactory.SUNI.SAPConnection = Me
-        Trace.WriteLine("CommunicationFactory.GetSystemInformation (Setting Conn 1)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+        Trace.WriteLine("CommunicationFactory.GetSystemInformation (Setting Conn 1)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
         'For RFC reading the system-information
         CommunicationFactory.RSR_XLS_RFC.SAPConnection = Me
-        Trace.WriteLine("CommunicationFactory.GetSystemInformation (Setting Conn 2)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
-        Trace.WriteLine("CommunicationFactory.GetSystemInformation (Setting init Propties)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+        Trace.WriteLine("CommunicationFactory.GetSystemInformation (Setting Conn 2)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
+        Trace.WriteLine("CommunicationFactory.GetSystemInformation (Setting init Propties)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
 
         ' There are three outcomes. If RS_SYSTEM_INFORMATION exists, the XML path is taken;
         ' otherwise, if RSZ_X_CONTROL_TEXTS_GET exists, the 3.x path is taken. With neither, the
         ' connection is closed and ForeignSystem is thrown.
         If CommunicationFactory.SUNI.FUNCTION_EXISTS("RS_SYSTEM_INFORMATION") Then  'this is a trick to find out if this is already a 3.5 Release
-            Trace.WriteLine("CommunicationFactory.GetSystemInformation (SUNI.FUNCTION_EXISTS)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+            Trace.WriteLine("CommunicationFactory.GetSystemInformation (SUNI.FUNCTION_EXISTS)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
             Prm.Add("APPLICATION", "SERVICES")
             Prm.Add("CMD", "GET_SYSTEM_INFORMATION")
             ' KEEP_STATISTIC is always sent, as "X" or empty.
@@ -680,24 +680,17 @@ Public Class BExSAPConnection
             ' mapping, both parameters are sent only when both keys are present with String
             ' values; otherwise neither is sent.
             If iToolVersionMapping Is Nothing Then
-                Prm.Add(BExSAPConnection.C_FRONTEND_TOOL, BExTrace.APPPrefix)
-                Prm.Add(BExSAPConnection.C_FRONTEND_TOOL_VERSION, BExTrace.GetEntryAssemblyFileVersion)
+                Prm.Add(C_FRONTEND_TOOL, BExTrace.APPPrefix)
+                Prm.Add(C_FRONTEND_TOOL_VERSION, BExTrace.GetEntryAssemblyFileVersion)
             Else
                 If iToolVersionMapping.ContainsKey(C_FRONTEND_TOOL) Then
-                    Dim ln_tool_name As Object
-                    Dim lv_tool_version As Object
-
-                    ln_tool_name = iToolVersionMapping(C_FRONTEND_TOOL)
-                    If TypeOf ln_tool_name Is String Then
-                        Dim ln_tool_name_local As String
-                        Dim lv_tool_version_local As String
-                        ln_tool_name_local = CType(ln_tool_name, String)
+                    Dim lToolName As Object = iToolVersionMapping(C_FRONTEND_TOOL)
+                    If TypeOf lToolName Is String Then
                         If iToolVersionMapping.ContainsKey(C_FRONTEND_TOOL_VERSION) Then
-                            lv_tool_version = iToolVersionMapping(C_FRONTEND_TOOL_VERSION)
-                            If TypeOf lv_tool_version Is String Then
-                                lv_tool_version_local = CType(lv_tool_version, String)
-                                Prm.Add(BExSAPConnection.C_FRONTEND_TOOL, ln_tool_name_local)
-                                Prm.Add(BExSAPConnection.C_FRONTEND_TOOL_VERSION, lv_tool_version_local)
+                            Dim lToolVersion As Object = iToolVersionMapping(C_FRONTEND_TOOL_VERSION)
+                            If TypeOf lToolVersion Is String Then
+                                Prm.Add(C_FRONTEND_TOOL, lToolName)
+                                Prm.Add(C_FRONTEND_TOOL_VERSION, lToolVersion)
                             End If
                         End If
                     End If
@@ -705,7 +698,7 @@ Public Class BExSAPConnection
             End If
             Try
                 CommunicationFactory.RSR_XLS_RFC.RSR_NET_INTERFACE(Prm.ToString, lXmlMessage, Nothing, ErrorBapiDataTable)
-                Trace.WriteLine("CommunicationFactory.GetSystemInformation (RSR_XLS_NET_INTERFACE)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+                Trace.WriteLine("CommunicationFactory.GetSystemInformation (RSR_XLS_NET_INTERFACE)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
 
             Catch ex As Exception
                 BExTrace.WriteException(" Not an error below NW70 Systems", ex)
@@ -726,7 +719,7 @@ Public Class BExSAPConnection
             ' constructor. Elements absent from the response leave their fields Nothing.
             xmlserializer = New XmlSerializer(mSystemInfo.GetType)
             mSystemInfo = CType(xmlserializer.Deserialize(xmlreader), MEMBERS)
-            Trace.WriteLine("CommunicationFactory.GetSystemInformation (XML Stuff)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+            Trace.WriteLine("CommunicationFactory.GetSystemInformation (XML Stuff)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
             ' StringDictionary compares keys case-insensitively, and Add throws ArgumentException
             ' on a key already present, so a repeated ID stops here. The properties of an earlier
             ' call are cleared first. A response without PROPERTY_BAG leaves the array Nothing,
@@ -735,7 +728,7 @@ Public Class BExSAPConnection
             For Each Entry In mSystemInfo.PROPERTY_BAG
                 mProperties.Add(Entry.ID, Entry.DATA)
             Next Entry
-            Trace.WriteLine("CommunicationFactory.GetSystemInformation (Prop Stuff)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+            Trace.WriteLine("CommunicationFactory.GetSystemInformation (Prop Stuff)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
             ' This reads the version held by CommunicationFactory.SAPConnection, not this
             ' instance's mSystemInfo, and compares it as a string, so for example "41B00" sorts
             ' below "70007".
@@ -743,7 +736,7 @@ Public Class BExSAPConnection
                 'Always allow changing of pfcg role for version prior to NW04S
                 mSystemInfo.CAN_CHANGE_PFCG_ROLES = "X"
             End If
-            Trace.WriteLine("CommunicationFactory.GetSystemInformation (Version)): " & ((DateTime.Now.Ticks - l) / 1000000).ToString)
+            Trace.WriteLine("CommunicationFactory.GetSystemInformation (Version)): " & ((DateTime.Now.Ticks - lTicks) / 1000000).ToString)
         Else
             If CommunicationFactory.SUNI.FUNCTION_EXISTS("RSZ_X_CONTROL_TEXTS_GET") Then
                 'a Products 3.0 or 3.1 System here
@@ -767,13 +760,13 @@ Public Class BExSAPConnection
         ' User, language, client, host, system and release come from control-text rows keyed by
         ' TARGETID; the rest comes from the first export parameter row. Rows with other TARGETIDs
         ' are ignored, and a repeated TARGETID keeps its last caption.
-        Dim iParams As New RZX0.RSZ_X_CTG_IPARAMSTable
+        Dim lParams As New RZX0.RSZ_X_CTG_IPARAMSTable
         Dim ControlTextRow As RZX0.RSZ_X_CONTROL_TEXT
-        Dim iContextData As String
-        Dim iWizLinesPrototype As String
-        Dim iLanguageIso As String
+        Dim lContextData As String
+        Dim lWizLinesPrototype As String
+        Dim lLanguageIso As String
         Dim ControlTextEparams As RZX0.RSZ_X_CTG_EPARAMS
-        Dim iErrorInfo As Integer
+        Dim lErrorInfo As Integer
         Dim ReturnValue As BExSAPConnection.MEMBERS
 
         Dim oExpParams As New RZX0.RSZ_X_CTG_EPARAMSTable
@@ -781,9 +774,9 @@ Public Class BExSAPConnection
 
         ' Replaced on every 3.x read, and later passed to BExTextPool.CheckAfterLogin.
         pControlTexts = New RZX0.RSZ_X_CONTROL_TEXTTable
-        CommunicationFactory.RZX0.rszxControlTextsGet("", "", iParams, Nothing, Nothing, Nothing, _
-                                  Nothing, Nothing, Nothing, iContextData, iWizLinesPrototype, iLanguageIso, _
-                                  Nothing, oExpParams, pControlTexts, BExCompatibility.OperatorTable, tree, iErrorInfo)
+        CommunicationFactory.RZX0.rszxControlTextsGet("", "", lParams, Nothing, Nothing, Nothing, _
+                                  Nothing, Nothing, Nothing, lContextData, lWizLinesPrototype, lLanguageIso, _
+                                  Nothing, oExpParams, pControlTexts, BExCompatibility.OperatorTable, tree, lErrorInfo)
 
         ' An empty tree is taken to mean a non-BW system, so the factory session is logged off
         ' before ForeignSystem is thrown.
@@ -821,10 +814,10 @@ Public Class BExSAPConnection
         ' unset, so BWIsSAPSystem is True and BWCodepageDB falls back to the partner codepage.
         ReturnValue.GUI_ATTACHED = "X"
         ReturnValue.WAD_START_AUTH = ControlTextEparams.WAD_START_AUTH
-        ' ShowFolders and ShowHistory become True whenever iWizLinesPrototype and iLanguageIso are
+        ' ShowFolders and ShowHistory become True whenever lWizLinesPrototype and lLanguageIso are
         ' non-empty.
-        ReturnValue.SHOW_FOLDERS = iWizLinesPrototype
-        ReturnValue.SHOW_HISTORY = iLanguageIso
+        ReturnValue.SHOW_FOLDERS = lWizLinesPrototype
+        ReturnValue.SHOW_HISTORY = lLanguageIso
         ' The bag is empty rather than Nothing. mProperties stays empty on this path, so
         ' CustomPropertyGet returns "" for every ID.
         ReturnValue.PROPERTY_BAG = New PropertyEntry() {}

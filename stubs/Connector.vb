@@ -45,7 +45,7 @@ Namespace SAP.Connector
         Public RfcHandle As Integer
         Public ShouldValidateRfcStructure As Boolean
 
-        Public Function Open() As Integer
+        Public Sub Open()
             Dim lValues As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             For Each lPair As String In Split(Trim(ConnectionString), " ")
                 If InStr(lPair, "=") > 0 Then lValues(Split(lPair, "=", 2)(0)) = Split(lPair, "=", 2)(1)
@@ -53,8 +53,7 @@ Namespace SAP.Connector
             Dim lGet = Function(iKey As String) If(lValues.ContainsKey(iKey), lValues(iKey), "")
             RfcHandle = BackEnd.Logon(lGet("ASHOST"), lGet("SYSNR"), lGet("SYSID"), lGet("CLIENT"), lGet("USER"), _
                                       lGet("PASSWD"), lGet("MYSAPSSO2"), lGet("LANG"), lGet("GUI") = "1").Handle
-            Return RfcHandle
-        End Function
+        End Sub
 
         Public Sub Close()
             If RfcHandle <> 0 Then BackEnd.Logoff(RfcHandle)
