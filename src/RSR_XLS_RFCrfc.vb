@@ -41,7 +41,7 @@ Friend Class RSR_XLS_RFCrfc
 
 
         'We need to chop the data into chunks that fit into the RSWBSTORE structure clustd() field
-        Dim eRawtable As New RSR_XLS_RFC.RSRWBSTORETable
+        Dim lRawTable As New RSR_XLS_RFC.RSRWBSTORETable
         Dim lRaw As New ArrayList
         Dim i As Integer
         Dim chunksize As Integer = 2886
@@ -56,15 +56,15 @@ Friend Class RSR_XLS_RFCrfc
                 tmpwbstore = New RSR_XLS_RFC.RSRWBSTORE
                 ' Each row gets its own 2886-byte buffer, so a short final chunk is padded
                 ' with zeros.
-                Dim eRawbstore(2885) As Byte
-                tmpwbstore.Clustd = eRawbstore
+                Dim lClustd(chunksize - 1) As Byte
+                tmpwbstore.Clustd = lClustd
 
 
                 ' i counts the bytes copied into this row, and the While test above depends on
                 ' it.
                 i = 0
                 'Workbook sichern
-                Do While i <= 2885
+                Do While i < chunksize
                     If eRaw.Length > y * chunksize + i Then
                         tmpwbstore.Clustd(i) = eRaw(y * chunksize + i)
                     Else
@@ -73,7 +73,7 @@ Friend Class RSR_XLS_RFCrfc
                     i = i + 1
                 Loop
 
-                eRawtable.Add(tmpwbstore)
+                lRawTable.Add(tmpwbstore)
                 y = y + 1
             End While
         End If
@@ -85,7 +85,7 @@ Friend Class RSR_XLS_RFCrfc
         SyncLock CommunicationFactory.SAPConnection.LockObject
             ' The same table carries the workbook out and back; it is read again below as the
             ' returned workbook.
-            psFUGR.Rsr_Net_Interface(iInput, "", eOutput, ReturnCode, etMessage, eRawtable, Nothing)
+            psFUGR.Rsr_Net_Interface(iInput, "", eOutput, ReturnCode, etMessage, lRawTable, Nothing)
         End SyncLock
 
         CommunicationFactory.RaiseRFCEnded("Rsr_Net_Interface")
@@ -96,7 +96,7 @@ Friend Class RSR_XLS_RFCrfc
         ' This throws only after the end event, so every started event gets its ended event.
         If (ReturnCode <> 0) Then Throw New Global.SAP.Connector.RfcAbapException("X_MESSAGE")
 
-        For Each s As RSR_XLS_RFC.RSRWBSTORE In eRawtable
+        For Each s As RSR_XLS_RFC.RSRWBSTORE In lRawTable
             lRaw.AddRange(s.Clustd)
         Next
 
@@ -114,16 +114,16 @@ Friend Class RSR_XLS_RFCrfc
         etSymbols = New RSR_XLS_RFC.RSR_XLS_SYMBOLSTable
         etText = New RSR_XLS_RFC.RRX_TEXTTable
         etTextSymbols = New RSR_XLS_RFC.RRX_TXT_SYMBOLSTable
-        Dim i As Integer
+        Dim ReturnCode As Integer
 
         CommunicationFactory.RaiseRFCStarted("Rsr_Net_Resultset_Get")
 
         SyncLock CommunicationFactory.SAPConnection.LockObject
-            psFUGR.Rsr_Net_Resultset_Get(iApplicationName, iDataProviderName, eEditable, eMaxX, eMaxY, i, etGrid, etMessage, etRanges, etSymbols, etText, etTextSymbols, Nothing)
+            psFUGR.Rsr_Net_Resultset_Get(iApplicationName, iDataProviderName, eEditable, eMaxX, eMaxY, ReturnCode, etGrid, etMessage, etRanges, etSymbols, etText, etTextSymbols, Nothing)
         End SyncLock
         CommunicationFactory.RaiseRFCEnded("Rsr_Net_Resultset_Get")
 
-        If (i <> 0) Then Throw New Global.SAP.Connector.RfcAbapException("X_MESSAGE")
+        If (ReturnCode <> 0) Then Throw New Global.SAP.Connector.RfcAbapException("X_MESSAGE")
     End Sub
 
     'added 2.7 Statistics

@@ -36,7 +36,7 @@ Public Class SUNIrfc
             If Value Is Nothing Then
                 psFUGR.Connection = Nothing
             Else
-                psFUGR.Connection = DirectCast(pConnection.Connection, Global.SAP.Connector.Connection)
+                psFUGR.Connection = pConnection.Connection
             End If
         End Set
     End Property
