@@ -64,7 +64,7 @@ Namespace SAP.Connector
             Close()
         End Sub
 
-        Private Function Figure(ByVal iAttribute As String) As String
+        Private Function SystemAttribute(ByVal iAttribute As String) As String
             Dim lSession As BackEnd.Session = BackEnd.Find(RfcHandle)
             If lSession Is Nothing Then Return ""
             Return lSession.SystemEntry.GetAttribute(iAttribute)
@@ -72,32 +72,32 @@ Namespace SAP.Connector
 
         Public ReadOnly Property ApplicationServer() As String
             Get
-                Return Figure("host")
+                Return SystemAttribute("host")
             End Get
         End Property
         Public ReadOnly Property SystemNumber() As String
             Get
-                Return Figure("sysnr")
+                Return SystemAttribute("sysnr")
             End Get
         End Property
         Public ReadOnly Property SystemRelease() As String
             Get
-                Return Figure("release")
+                Return SystemAttribute("release")
             End Get
         End Property
         Public ReadOnly Property KernelRelease() As String
             Get
-                Return Figure("kernel")
+                Return SystemAttribute("kernel")
             End Get
         End Property
         Public ReadOnly Property OwnCodepage() As String
             Get
-                Return Figure("owncodepage")
+                Return SystemAttribute("owncodepage")
             End Get
         End Property
         Public ReadOnly Property PartnerCodepage() As String
             Get
-                Return Figure("codepage")
+                Return SystemAttribute("codepage")
             End Get
         End Property
     End Class
