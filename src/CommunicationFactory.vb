@@ -1065,15 +1065,15 @@ Public Class CommunicationFactory
     ''' </remarks>
     Private Shared Sub DisplayR3Messages(ByVal iMsgTitle As String, ByRef eIsError As Boolean)
         Dim lMessage, lMsgType, lMsgNr, lMsgClass As String
-        Dim lSymMsgNr As Integer
+        Dim lSubrc As Integer
         Dim lMsgTab As com.sap.bi.et.Communication.RZX0.RRX_MESGTable
         'Abfragen der R/3-Fehlermeldungen
 
-        RZX0.rszxMessagesGet("1", lMsgTab, lSymMsgNr)
+        RZX0.rszxMessagesGet("1", lMsgTab, lSubrc)
 
         ' Only the last entry of the message table is shown, and only when rszxMessagesGet
         ' reports 0.
-        If lSymMsgNr = 0 And Not lMsgTab Is Nothing Then
+        If lSubrc = 0 And Not lMsgTab Is Nothing Then
             If lMsgTab.Count > 0 Then
                 With lMsgTab(lMsgTab.Count - 1)
                     lMsgClass = .ARBGB
@@ -1211,7 +1211,7 @@ Public Class CommunicationFactory
     ''' <returns>als true, wenn kein Update erforderlich ist. Andernfalls als false</returns>
     Public Shared Function CheckComponentVersion(ByVal iComponent As Application, ByRef eMessageClass As String, ByRef eMessageNumber As String, ByRef eMessageText As String, ByRef eDocuExists As Boolean, ByRef eComponentName As String, ByRef eAssemblyVersion As String, ByRef eAvailableVersion As String, Optional ByVal iAssembly As Reflection.Assembly = Nothing) As Boolean
         Dim lHeader, lDetail As String
-        Dim lIsMandatoryUpdate As Boolean
+        Dim lNoUpdateNeeded As Boolean
         Dim lAssembly As Reflection.Assembly
         If iAssembly Is Nothing Then
             lAssembly = Reflection.Assembly.GetCallingAssembly
@@ -1220,11 +1220,10 @@ Public Class CommunicationFactory
         End If
 
 
-        lIsMandatoryUpdate = CheckComponentVersion(lAssembly, iComponent.ToString, eMessageClass, eMessageNumber, lHeader, lDetail, eDocuExists, eComponentName, eAssemblyVersion, eAvailableVersion)
-        ' Despite the variable name, the value returned is True when no update is needed. The
-        ' header and detail are joined with a single space.
+        lNoUpdateNeeded = CheckComponentVersion(lAssembly, iComponent.ToString, eMessageClass, eMessageNumber, lHeader, lDetail, eDocuExists, eComponentName, eAssemblyVersion, eAvailableVersion)
+        ' The header and detail are joined with a single space.
         eMessageText = lHeader & " " & lDetail
-        Return lIsMandatoryUpdate
+        Return lNoUpdateNeeded
     End Function
 
     ''' <summary>Prüft, ob die von der R/3 Installation bereitgestellten Release
@@ -1245,7 +1244,7 @@ Public Class CommunicationFactory
 
         Dim lActVersion As Integer ' laufende Version aus R/3
         Dim lMinVersion As Integer 'minimale Version aus R/3
-        Dim lFlag As Boolean
+        Dim lUpdateNeeded As Boolean
         Dim lIsRecommendedUpdate, lIsMandatoryUpdate As Boolean
         Dim lThisVersion As Integer
 
@@ -1262,10 +1261,10 @@ Public Class CommunicationFactory
         lActVersion = Val(SAPConnection.CustomPropertyGet("VER_ACT_" & iComponentName))
         lIsMandatoryUpdate = lMinVersion > lThisVersion
         lIsRecommendedUpdate = lActVersion > lThisVersion
-        lFlag = lIsMandatoryUpdate OrElse lIsRecommendedUpdate
+        lUpdateNeeded = lIsMandatoryUpdate OrElse lIsRecommendedUpdate
 
         'ist der Aktivierungsstand ungleich dem R/3 Stand, dann anmelden
-        If lFlag Then
+        If lUpdateNeeded Then
             eMessageClass = "RS_FRONTEND_INIT"
             eComponentName = iAssembly.GetName.Name
             eAssemblyVersion = lThisVersion.ToString
@@ -1285,7 +1284,7 @@ Public Class CommunicationFactory
             eMessageDetail = BExTextPool.BWMessage(eMessageClass, eMessageNumber, "You may continue your work, but you should update your frontend as soon as possible!", eDocuExists)
         End If
 
-        Return Not lFlag
+        Return Not lUpdateNeeded
     End Function
 
     Public Shared Function SimulateSystem(ByVal iDest As Destination, ByVal iSimulatedSystemInfo As BExSAPConnection.MEMBERS) As BExSAPConnection
